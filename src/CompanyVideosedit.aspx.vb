@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Data.Common
 Imports System.Collections.Specialized
 
-Partial Class CompanyVideosedit
+Partial Public Class CompanyVideosedit
     Inherits AspNetMaker9_Travel_System_Centralized
     Public CompanyVideos_edit As cCompanyVideos_edit
 

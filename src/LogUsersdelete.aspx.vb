@@ -1,4 +1,4 @@
-Class LogUsersdelete
+Public Class LogUsersdelete
     Inherits AspNetMaker9_Travel_System_Centralized
 
     Public LogUsers_delete As cLogUsers_delete
