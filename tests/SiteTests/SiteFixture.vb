@@ -14,12 +14,13 @@ Public Class SiteFixture
         Do Until File.Exists(Path.Combine(Root, "start.sh"))
             Root = Path.GetDirectoryName(Root.TrimEnd("/"c))
         Loop
+        Directory.CreateDirectory(Path.Combine(Root, "run"))
         File.Delete(Path.Combine(Root, "run", "test.db"))
         Dim info As New ProcessStartInfo("bash", "start.sh") With {.WorkingDirectory = Root, .RedirectStandardOutput = True}
         info.Environment("DB") = "run/test.db"
         m_Site = Process.Start(info)
         Using client As New HttpClient()
-            For i As Integer = 1 To 120
+            For i As Integer = 1 To 300
                 Try
                     client.GetAsync(BaseUrl & "CompanyVideosedit.aspx").Result.Dispose()
                     Exit For
