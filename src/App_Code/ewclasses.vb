@@ -318,7 +318,7 @@ End Class
 Public Class cTable
     Protected m_Page As AspNetMakerPage
     Protected KeyField As cField
-    Public Fields As New List(Of cField)
+    Protected Fields As New List(Of cField)
     Public TableVar As String
     Public TableCaption As String
     Public UseTokenInUrl As Boolean = False

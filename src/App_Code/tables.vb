@@ -63,12 +63,9 @@ End Class
 
 Public Class cUsers
     Inherits cTable
-    Public UserID As cField
 
     Public Sub New(ByVal page As AspNetMakerPage)
         MyBase.New(page, "Users", "Users")
-        UserID = AddField("UserID", "User ID", TypeCode.Int32)
-        KeyField = UserID
     End Sub
 
 End Class
