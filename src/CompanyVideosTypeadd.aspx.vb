@@ -312,7 +312,7 @@ Partial Public Class CompanyVideosTypeadd
             Dim rsnew As New OrderedDictionary
             CompanyVideosType.TypeName.SetDbValue(rsnew, CompanyVideosType.TypeName.CurrentValue, System.DBNull.Value, False)
             CompanyVideosType.Sort.SetDbValue(rsnew, CompanyVideosType.Sort.CurrentValue, System.DBNull.Value, False)
-            CompanyVideosType.Show.SetDbValue(rsnew, ew_NotEmpty(CompanyVideosType.Show.CurrentValue), System.DBNull.Value, False)
+            CompanyVideosType.Show.SetDbValue(rsnew, ew_ConvertToBool(CompanyVideosType.Show.CurrentValue), System.DBNull.Value, False)
 
             ' Call Row Inserting event
             Dim bInsertRow As Boolean = CompanyVideosType.Row_Inserting(rsnew)

@@ -866,7 +866,7 @@ Partial Public Class CompanyVideosedit
                 drEdit = Conn.GetDataReader(sSql)
             Catch ex As Exception
                 FailureMessage = ex.Message
-                drEdit.Close()
+                If drEdit IsNot Nothing Then drEdit.Close()
                 Return False
             End Try
             ' No row for the key returns False without setting FailureMessage. Page_Main then
@@ -896,7 +896,7 @@ Partial Public Class CompanyVideosedit
                 CompanyVideos.Sort.SetDbValue(rsnew, CompanyVideos.Sort.CurrentValue, System.DBNull.Value, CompanyVideos.Sort.ReadOnly)
 
                 ' Show
-                CompanyVideos.Show.SetDbValue(rsnew, If(CompanyVideos.Show.CurrentValue <> "" AndAlso Not IsDBNull(CompanyVideos.Show.CurrentValue), True, False), System.DBNull.Value, CompanyVideos.Show.ReadOnly)
+                CompanyVideos.Show.SetDbValue(rsnew, ew_ConvertToBool(CompanyVideos.Show.CurrentValue), System.DBNull.Value, CompanyVideos.Show.ReadOnly)
 
                 ' UserID_Edit
                 CompanyVideos.UserID_Edit.DbValue = CurrentUserID()

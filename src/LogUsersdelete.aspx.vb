@@ -571,6 +571,7 @@ Public Class LogUsersdelete
                         LogUsers.Delete(row) ' Delete
                     Catch ex As Exception
                         FailureMessage = ex.Message
+                        Conn.RollbackTrans() ' Rollback changes
                         Return False
                     End Try
                     If ew_NotEmpty(sKey) Then

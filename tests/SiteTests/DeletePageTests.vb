@@ -29,6 +29,23 @@ Public Class DeletePageTests
     End Sub
 
     <Fact>
+    Public Sub KeepsEveryRowWhenOneCannotBeDeleted()
+        Dim first As String = NewLog("kept1.aspx"), second As String = NewLog("kept2.aspx")
+        Site.Execute("CREATE TRIGGER KeepLog BEFORE DELETE ON LogUsers WHEN old.Id = " & second & " BEGIN SELECT RAISE(ABORT, 'Row is kept'); END")
+        Dim answer As Answer
+        Try
+            answer = Answer.Post(Site.Browser(), "LogUsersdelete.aspx", "a_delete", "D", "key_m", first, "key_m", second)
+        Finally
+            Site.Execute("DROP TRIGGER KeepLog")
+        End Try
+        Assert.Equal(HttpStatusCode.OK, answer.Status)
+        Assert.Contains("Row is kept", answer.Body)
+        ' the page shows both rows again, and both stay
+        Assert.Contains("kept1.aspx", answer.Body)
+        Assert.Equal(2L, CLng(Site.Execute("SELECT COUNT(*) FROM LogUsers WHERE Id IN (" & first & ", " & second & ")")))
+    End Sub
+
+    <Fact>
     Public Sub HandlesMissingAndUnmatchedKeys()
         Dim browser As HttpClient = Site.Browser()
         Assert.Equal("/admin/LogUserslist.aspx", Answer.Get(browser, "LogUsersdelete.aspx").Location)

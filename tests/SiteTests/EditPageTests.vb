@@ -42,6 +42,10 @@ Public Class EditPageTests
         ' the success message shows once, on the next page that shows messages
         Assert.Contains("<p class=""ewSuccessMessage"">Update succeeded</p>", Answer.Get(browser, "CompanyVideosedit.aspx?CompanyVideosID=" & id).Body)
         Assert.DoesNotContain("Update succeeded", Answer.Get(browser, "CompanyVideosedit.aspx?CompanyVideosID=" & id).Body)
+        ' the No option posts zero, which clears Show too
+        Dim hidden As Long = NewVideo(Site)
+        Answer.Post(browser, "CompanyVideosedit.aspx", "a_edit", "U", "x_CompanyVideosID", hidden.ToString(), "x_CompanyID", "1", "x_TypeID", "2", "x_LanguageID", "1", "x_VideoURL", "http://v/1", "x_Sort", "5", "x_Show", "0")
+        Assert.Equal(0L, CLng(Site.Execute("SELECT Show FROM CompanyVideos WHERE CompanyVideosID = " & hidden)))
     End Sub
 
     <Fact>
@@ -56,6 +60,17 @@ Public Class EditPageTests
         Assert.Matches("<option value=""2"" selected=""selected"">\s*Arabic", answer.Body)
         Assert.DoesNotContain("checked=", answer.Body)
         Assert.Equal(before, Stored(id))
+
+        ' a database error while fetching the row is shown on the redrawn form
+        Site.Execute("ALTER TABLE CompanyVideos RENAME TO CompanyVideosAway")
+        Try
+            answer = Answer.Post(Site.Browser(), "CompanyVideosedit.aspx", "a_edit", "U", "x_CompanyVideosID", id.ToString(), "x_CompanyID", "2", "x_TypeID", "1", "x_LanguageID", "2", "x_VideoURL", "http://typed", "x_Sort", "7")
+        Finally
+            Site.Execute("ALTER TABLE CompanyVideosAway RENAME TO CompanyVideos")
+        End Try
+        Assert.Equal(HttpStatusCode.OK, answer.Status)
+        Assert.Contains("no such table: CompanyVideos", answer.Body)
+        Assert.Contains("value=""http://typed""", answer.Body)
     End Sub
 
     <Fact>
