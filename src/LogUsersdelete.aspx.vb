@@ -271,8 +271,7 @@ Public Class LogUsersdelete
             ' Page Unload event
             Call Page_Unload()
             ParentPage.Page_Unloaded()
-            Dim sRedirectUrl As String = url
-            Page_Redirecting(sRedirectUrl)
+            Page_Redirecting(url)
 
             ' Close connection
             Conn.Dispose()
@@ -282,11 +281,11 @@ Public Class LogUsersdelete
             Users.Dispose()
 
             ' Go to url if specified
-            If ew_NotEmpty(sRedirectUrl) Then
+            If ew_NotEmpty(url) Then
                 System.Web.HttpContext.Current.Response.Clear()
                 ' Response.Redirect with only a URL ends the response. Code after a Page_Terminate
                 ' call with a URL therefore does not run.
-                System.Web.HttpContext.Current.Response.Redirect(sRedirectUrl)
+                System.Web.HttpContext.Current.Response.Redirect(url)
             End If
         End Sub
         Public RecKeys As ArrayList
