@@ -853,7 +853,6 @@ Partial Public Class CompanyVideosedit
         ' Update record based on key values
         Public Function EditRow() As Boolean
             Dim bEditRow As Boolean = False
-            Dim dr As SqlDataReader = Nothing
             Dim drEdit As SqlDataReader = Nothing
             Dim rsold As OrderedDictionary = Nothing
             Dim rsnew As New OrderedDictionary
