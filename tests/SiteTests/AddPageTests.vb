@@ -19,7 +19,7 @@ Public Class AddPageTests
         Assert.Equal("/admin/CompanyVideosTypelist.aspx", saved.Location)
         Assert.Equal("3|1", CStr(Site.Execute("SELECT Sort || '|' || Show FROM CompanyVideosType WHERE TypeName = 'Interview'")))
         Assert.Contains("<p class=""ewSuccessMessage"">Add succeeded</p>", Answer.Get(browser, "CompanyVideosTypeadd.aspx").Body)
-        ' the value zero is not shown
+        ' a posted zero saves Show as False
         Answer.Post(browser, "CompanyVideosTypeadd.aspx", "a_add", "A", "x_TypeName", "Hidden", "x_Sort", "4", "x_Show", "0")
         Assert.Equal(0L, CLng(Site.Execute("SELECT Show FROM CompanyVideosType WHERE TypeName = 'Hidden'")))
     End Sub
